@@ -6,7 +6,7 @@ Imports IWshRuntimeLibrary
 
 Public Class frmMain
 
-    Private _URL As String = "https://webservices2.mellafen.example/"
+    Private _URL As String = If(Environment.GetEnvironmentVariable("MELLAFEN_URL"), "https://webservices2.mellafen.example/")
 
     Private Sub frmMain_Load(sender As Object, e As EventArgs) Handles Me.Load
 
@@ -472,7 +472,11 @@ Public Class frmMain
         Dim oAcl As DirectorySecurity
         Dim oSID = New SecurityIdentifier(WellKnownSidType.WorldSid, Nothing)
 
-        oAcl = oDirInfo.GetAccessControl
+        Try
+            oAcl = oDirInfo.GetAccessControl
+        Catch ex As PlatformNotSupportedException
+            Exit Sub
+        End Try
         oAcl.AddAccessRule(New FileSystemAccessRule(oSID, FileSystemRights.FullControl, InheritanceFlags.ContainerInherit Or InheritanceFlags.ObjectInherit, PropagationFlags.NoPropagateInherit, AccessControlType.Allow))
 
         oDirInfo.SetAccessControl(oAcl)

@@ -9,7 +9,7 @@ Imports ZalreLix.XNetSimple
 Public Class frmMain2
 
     Public gFolder As String
-    Private _URL As String = "https://webservices2.mellafen.example/"
+    Private _URL As String = If(Environment.GetEnvironmentVariable("MELLAFEN_URL"), "https://webservices2.mellafen.example/")
     Private XNetLogin As XNetSimpleLoginManager
     Private XNetClient As String = "<client-id>"
     Private XNetClientSecret As String = "<client-secret>"
@@ -43,6 +43,8 @@ Public Class frmMain2
         End With
 
         XNetLogin = New XNetSimpleLoginManager(_URL & "auth")
+
+        timFocus.Start()
 
     End Sub
 
@@ -543,7 +545,11 @@ Err_Exit:
 
         tDinfo = New DirectoryInfo(pObject)
 
-        tInfo = tDinfo.GetAccessControl
+        Try
+            tInfo = tDinfo.GetAccessControl
+        Catch ex As PlatformNotSupportedException
+            Exit Sub
+        End Try
         tInfo.AddAccessRule(New FileSystemAccessRule(New SecurityIdentifier(WellKnownSidType.WorldSid, Nothing), FileSystemRights.FullControl, InheritanceFlags.ContainerInherit Or InheritanceFlags.ObjectInherit, PropagationFlags.NoPropagateInherit, AccessControlType.Allow))
 
         'COMMENT OUT FOLLOWING LINE TO DISABLE SETTING
@@ -603,6 +609,7 @@ Err_Exit:
                 If Not tSuccess Then
                     Return False
                 Else
+                    tClient.EndConnect(tResults)
                     Return True
                 End If
 
