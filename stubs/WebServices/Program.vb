@@ -46,7 +46,7 @@ Public Module Program
 
     ''' <summary>Reads the data file and answers requests on a background thread.</summary>
     Public Function Start(pPort As Integer) As HttpListener
-        Dim tData As String = Path.Combine(Path.GetDirectoryName(GetType(DataFile).Assembly.Location), "users.json")
+        Dim tData As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "users.json")
         Users = Serializer.Deserialize(Of DataFile)(File.ReadAllText(tData)).Users
         Dim tListener As New HttpListener
         tListener.Prefixes.Add("http://localhost:" & pPort & "/")
