@@ -22,11 +22,7 @@ Public Class LauncherTests
         Assert.Equal("-u=ann -p=ann-pw", NavigatorCommandLine())
         Assert.True(tForm.IsDisposed)
         Dim tCNN As String = "^CNN=server=localhost," & Port & ";database=NAVCLASSIC;User ID=ann;Password=\$\$[^;]+$"
-        Dim tIni = IniLines()
-        Assert.Equal("[MELLAFEN]", tIni(0))
-        Assert.Matches(tCNN, tIni(1))
-        Assert.Equal({"LOCALBIN=" & Folder & "\Bin\", "MULTISESSION=YES", "[CNNS]", "SERVER=LAUNCHER", "[LAUNCHER]"}, tIni.Skip(2).Take(5))
-        Assert.Matches(tCNN, tIni(7))
+        AssertIni(tCNN)
         For Each tProgram As String In {"LORLEVONavLoader3", "LORLEVOConnection3"}
             Assert.Contains(Folder & "\Navigator\" & tProgram & ".exe", File.ReadAllText(tStartMenu & "\" & tProgram & ".lnk"))
         Next

@@ -21,11 +21,7 @@ Public Class SignInTests
         Assert.True(Directory.Exists(Path.Combine(Folder, "Bin", "CACHE")))
         ' The Inside server's port is closed, so the Outside connection is taken.
         Dim tCNN As String = "^CNN=server=localhost," & Port & ";database=NAV10;User ID=ann;Password=\$\$[^;]+$"
-        Dim tIni = IniLines()
-        Assert.Equal("[MELLAFEN]", tIni(0))
-        Assert.Matches(tCNN, tIni(1))
-        Assert.Equal({"LOCALBIN=" & Folder & "\Bin\", "MULTISESSION=YES", "[CNNS]", "SERVER=LAUNCHER", "[LAUNCHER]"}, tIni.Skip(2).Take(5))
-        Assert.Matches(tCNN, tIni(7))
+        AssertIni(tCNN)
 
         SignIn("ann", "ann-pw")
         Assert.Equal(1, IniLines().Count(Function(l) l = "SERVER=LAUNCHER"))

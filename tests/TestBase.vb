@@ -67,6 +67,15 @@ Public MustInherit Class TestBase
         Return File.ReadAllLines(Path.Combine(Folder, "Navigator", "Mellafen.INI"))
     End Function
 
+    ''' <summary>Mellafen.INI as both windows write it; pCNN matches its two CNN lines.</summary>
+    Protected Sub AssertIni(pCNN As String)
+        Dim tIni = IniLines()
+        Assert.Equal("[MELLAFEN]", tIni(0))
+        Assert.Matches(pCNN, tIni(1))
+        Assert.Equal({"LOCALBIN=" & Folder & "\Bin\", "MULTISESSION=YES", "[CNNS]", "SERVER=LAUNCHER", "[LAUNCHER]"}, tIni.Skip(2).Take(5))
+        Assert.Matches(pCNN, tIni(7))
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         tDialogs.Dispose()
         For Each tForm As Form In Application.OpenForms.Cast(Of Form)().ToList()
