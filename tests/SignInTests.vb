@@ -23,7 +23,9 @@ Public Class SignInTests
         Dim tCNN As String = "^CNN=server=localhost," & Port & ";database=NAV10;User ID=ann;Password=\$\$[^;]+$"
         AssertIni(tCNN)
 
+        File.Delete(Path.Combine(Folder, "Navigator", "LORLEVONavLoader3.exe.log"))
         SignIn("ann", "ann-pw")
+        Assert.Equal("-u=ann -p=ann-pw", NavigatorCommandLine())
         Assert.Equal(1, IniLines().Count(Function(l) l = "SERVER=LAUNCHER"))
     End Sub
 
