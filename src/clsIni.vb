@@ -66,10 +66,13 @@ Public Class clsIni
 CreateFile:
         If Create = True Then
             Save(pFileName)
+            ' Save writes no file while no entries are loaded, so the empty file is made here.
+            If Not IO.File.Exists(pFileName) Then IO.File.WriteAllText(pFileName, "")
             Resume
         End If
         LoadFile = False
 ErrorHandler:
+        FileClose(99)
         Exit Function
     End Function
     Public Function read() As stIniValue
@@ -249,7 +252,7 @@ ErrorHandler:
                 File = New FileStream(pFileName, FileMode.Truncate)
             Else
                 File = New FileStream(pFileName, FileMode.Create)
-                Shell("CACLS " & Chr(34) & pFileName & Chr(34) & " /t /e /g Users:F")
+                Shell("CACLS " & Chr(34) & pFileName & Chr(34) & " /t /e /g Users:C")
             End If
 
             File.Write(bytContent, 0, bytImgStartUBound + 1)
@@ -258,6 +261,7 @@ ErrorHandler:
         Exit Sub
 ErrorHandler:
         cErrCtl.ErrorEvent("clsCN\????\Error " & Err.Number & "-" & Err.Description)
+        If cErrCtl.gRTN <> "RETRY" AndAlso File IsNot Nothing Then File.Close()
         Select Case cErrCtl.gRTN
             Case "RETRY" : Resume
             Case "IGNORE" : Exit Sub
@@ -265,11 +269,11 @@ ErrorHandler:
         Application.ExitThread()
     End Sub
     Public Function StringToArray(ByVal vString As String) As Byte()
-        Return System.Text.Encoding.ASCII.GetBytes(vString)
+        Return System.Text.Encoding.Default.GetBytes(vString)
     End Function
 
     Public Function ArrayToString(ByVal vArray As Byte()) As String
-        Return System.Text.Encoding.ASCII.GetString(vArray)
+        Return System.Text.Encoding.Default.GetString(vArray)
     End Function
     Public Sub Update(pData As String)
         On Error GoTo ErrorHandler
@@ -291,7 +295,7 @@ ErrorHandler:
             If pItem <> "" Then
                 If Find(pSection, pItem) = "NOT FOUND" Then Exit Function
             Else
-                If FindSection(pSection) = False Then Exit Function
+                If FindSection(pSection, False) = False Then Exit Function
             End If
         End If
         gCurrent = gCurrent + 1
@@ -346,6 +350,7 @@ ErrorHandler:
     End Sub
     Private Function EncryptPW(pCNN As String) As String
         If Encrypt = False Or NoEncrypt = True Then EncryptPW = pCNN : Exit Function
+        If pCNN.IndexOf("Password=") < 0 Then EncryptPW = pCNN : Exit Function
         Dim Enc As New clsEncryption
         Dim Array As String() = New String(1) {}
         Dim iStart As Integer = 0, iEnd As Integer = 0, sBuffer As String = ""
@@ -374,6 +379,7 @@ ErrorHandler:
         Dim Enc As New clsEncryption
         Dim Array As String() = New String(1) {}
         Try
+            If pCNN.IndexOf("Password=") < 0 Then Exit Function
             iStart = pCNN.IndexOf("Password=") + 9
             iEnd = pCNN.IndexOf(";", iStart)
             If iEnd = -1 Then

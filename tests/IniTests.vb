@@ -12,7 +12,7 @@ Public Class IniTests
 
     <Fact>
     Public Sub FindsChangesAddsAndDeletesItemsAndSavesThemInOrder()
-        Dim tIni = Load("[MELLAFEN]" & vbCrLf & "LOCALBIN=C:\Bin\" & vbCrLf & "[CNNS]" & vbCrLf & "SERVER=ONE" & vbCrLf & "SERVER=TWO" & vbCrLf & "[OTHER]" & vbCrLf & "KEY=1" & vbCrLf)
+        Dim tIni = Load("[OLD]" & vbCrLf & "X=1" & vbCrLf & "[MELLAFEN]" & vbCrLf & "LOCALBIN=C:\Bin\" & vbCrLf & "[CNNS]" & vbCrLf & "SERVER=ONE" & vbCrLf & "SERVER=TWO" & vbCrLf & "[OTHER]" & vbCrLf & "KEY=1" & vbCrLf)
 
         Assert.Equal("C:\Bin\", tIni.Find("MELLAFEN", "LOCALBIN"))
         Assert.Equal("DEF", tIni.Find("MELLAFEN", "MISSING", "DEF"))
@@ -26,6 +26,7 @@ Public Class IniTests
         tIni.Add("CNNS", "SERVER", "THREE")
         tIni.Add("LAUNCHER", "NAME", "L1")
         Assert.True(tIni.Delete("OTHER", "KEY"))
+        Assert.True(tIni.Delete("OLD"))
         tIni.Save("")
 
         Assert.Equal({"[MELLAFEN]", "LOCALBIN=D:\Bin\", "MULTISESSION=YES", "[CNNS]", "SERVER=ONE", "SERVER=TWO", "SERVER=THREE", "[LAUNCHER]", "NAME=L1"}, File.ReadAllLines(tFile))
@@ -35,10 +36,11 @@ Public Class IniTests
     End Sub
 
     <Theory>
-    <InlineData("", "Password=$$")>
-    <InlineData("NO_ENCRYPT=TRUE", "Password=pw;x=1")>
-    Public Sub KeepsTheConnectionPasswordEncryptedUnlessNoEncrypt(pSetting As String, pSaved As String)
-        Dim tCNN As String = "server=db,1433;database=NAV;User ID=ann;Password=pw;x=1"
+    <InlineData("", "User ID=ann;Password=pw;x=1", "Password=$$")>
+    <InlineData("NO_ENCRYPT=TRUE", "User ID=ann;Password=pw;x=1", "Password=pw;x=1")>
+    <InlineData("", "Integrated Security=SSPI", "CNN=server=db,1433;database=NAV;Integrated Security=SSPI")>
+    Public Sub KeepsTheConnectionPasswordEncryptedUnlessNoEncrypt(pSetting As String, pLogin As String, pSaved As String)
+        Dim tCNN As String = "server=db,1433;database=NAV;" & pLogin
         Dim tIni = Load("[MELLAFEN]" & vbCrLf & pSetting & vbCrLf)
         tIni.Encrypt = True
         tIni.Change("MELLAFEN", "CNN", tCNN)
@@ -46,6 +48,15 @@ Public Class IniTests
 
         Assert.Contains(pSaved, File.ReadAllText(tFile))
         Assert.Equal(tCNN, Load(File.ReadAllText(tFile)).Find("MELLAFEN", "CNN"))
+    End Sub
+
+    <Fact>
+    Public Sub LoadFileWithCreateMakesTheMissingFile()
+        Dim tIni As New clsIni
+        Dim tLoad = Task.Run(Function() tIni.LoadFile(tFile, True))
+
+        Assert.True(tLoad.Wait(10000) AndAlso tLoad.Result)
+        Assert.True(File.Exists(tFile))
     End Sub
 
     <Fact>
