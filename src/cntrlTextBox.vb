@@ -69,7 +69,8 @@ Partial Public Class cntrlTextBox
 
         ''' <summary>
         ''' Draws only while the box is empty, so typed text is never covered. The bitmap and
-        ''' graphics are rebuilt on every call so they follow the current size and handle.
+        ''' graphics are rebuilt on every call so they follow the current size and handle, and are
+        ''' disposed at its end. The placeholder takes the owning control's PlaceHolderColor.
         ''' </summary>
         Public Sub CustomPaint() Handles parentTextBox.Paint
             If (parentTextBox.Text = "") Then
@@ -79,7 +80,7 @@ Partial Public Class cntrlTextBox
                 bufferGraphics.CompositingQuality = Drawing2D.CompositingQuality.HighQuality
                 bufferGraphics.SmoothingMode = Drawing2D.SmoothingMode.AntiAlias
                 bufferGraphics.CompositingMode = Drawing2D.CompositingMode.SourceOver
-                bufferGraphics.Clip = New Region(parentTextBox.ClientRectangle)
+                bufferGraphics.SetClip(parentTextBox.ClientRectangle)
                 textBoxGraphics = Graphics.FromHwnd(parentTextBox.Handle)
                 textBoxGraphics.CompositingQuality = Drawing2D.CompositingQuality.HighQuality
                 textBoxGraphics.SmoothingMode = Drawing2D.SmoothingMode.AntiAlias
@@ -88,12 +89,17 @@ Partial Public Class cntrlTextBox
                 bufferGraphics.Clear(Color.White)
                 'Declare Size of stringSize and measure string
                 Dim stringSize As SizeF = textBoxGraphics.MeasureString("TEST", parentTextBox.Font)
-                'Draw gray _PlaceHolder on parentTextBox
-                bufferGraphics.DrawString(_PlaceHolder, parentTextBox.Font, New SolidBrush(Color.Gray), -1, CSng(parentTextBox.Height / 2 - stringSize.Height / 2))
+                'Draw _PlaceHolder on parentTextBox
+                Using tBrush As New SolidBrush(DirectCast(parentTextBox.Parent, cntrlTextBox).PlaceHolderColor)
+                    bufferGraphics.DrawString(_PlaceHolder, parentTextBox.Font, tBrush, -1, CSng(parentTextBox.Height / 2 - stringSize.Height / 2))
+                End Using
                 'Draw image
                 textBoxGraphics.DrawImageUnscaled(bitmap, 0, 0)
                 textBoxGraphics.Flush()
                 bufferGraphics.Flush()
+                textBoxGraphics.Dispose()
+                bufferGraphics.Dispose()
+                bitmap.Dispose()
             End If
         End Sub
 #End Region
@@ -227,6 +233,7 @@ Partial Public Class cntrlTextBox
     ''' </summary>
     Private Sub Draw(Optional g As Graphics = Nothing)
         Dim Rect As New Rectangle
+        Dim tCreated As Boolean = g Is Nothing
 
         If g Is Nothing Then
             g = Me.CreateGraphics()
@@ -260,9 +267,11 @@ Partial Public Class cntrlTextBox
         ' the border. The designer's Gray is the one value that gets the system window colour
         ' inside.
         If Me.BackColor.Equals(Color.Gray) Then
-            g.FillRectangle(New SolidBrush(Color.FromKnownColor(KnownColor.Window)), Rect)
+            g.FillRectangle(SystemBrushes.Window, Rect)
         Else
-            g.FillRectangle(New SolidBrush(Me.BackColor), Rect)
+            Using tBrush As New SolidBrush(Me.BackColor)
+                g.FillRectangle(tBrush, Rect)
+            End Using
         End If
 
         ' Draw the icon
@@ -277,6 +286,7 @@ Partial Public Class cntrlTextBox
             g.DrawImage(Icon, Rect)
 
         End If
+        If tCreated Then g.Dispose()
     End Sub
 
 #Region "Declarations"
