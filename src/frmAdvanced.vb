@@ -13,8 +13,9 @@ Public Class frmAdvanced
         If System.IO.Directory.Exists(txtFolder.Text) Then
             FolderBrowserDialog1.SelectedPath = txtFolder.Text
         End If
-        FolderBrowserDialog1.ShowDialog()
-        txtFolder.Text = FolderBrowserDialog1.SelectedPath
+        If FolderBrowserDialog1.ShowDialog() = DialogResult.OK Then
+            txtFolder.Text = FolderBrowserDialog1.SelectedPath
+        End If
     End Sub
 
     ''' <summary>

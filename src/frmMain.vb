@@ -47,6 +47,10 @@ Public Class frmMain
         lcCNN = GetCNNString(txtUserID.Text, txtPassword.Text)
 
         If lcCNN = "" Then
+            If lblError.Visible = False Then
+                lblError.Text = "Unable to sign in. Please try again."
+                lblError.Visible = True
+            End If
             Exit Sub
         End If
 
@@ -66,13 +70,13 @@ Public Class frmMain
         lcFolder = gFolder & "\Bin"
         If Not Directory.Exists(lcFolder) Then
             Directory.CreateDirectory(lcFolder)
-            Security_Set(lcFolder)
+            Security_Set(lcFolder, FileSystemRights.Modify)
         End If
 
         lcFolder = gFolder & "\Bin\CACHE"
         If Not Directory.Exists(lcFolder) Then
             Directory.CreateDirectory(lcFolder)
-            Security_Set(lcFolder)
+            Security_Set(lcFolder, FileSystemRights.Modify)
         End If
 
         lcFile = gFolder & "\Navigator\LORLEVONavLoader3.exe"
@@ -123,6 +127,7 @@ Public Class frmMain
             sw.WriteLine("[MELLAFEN]")
             sw.Flush()
             sw.Close()
+            Security_Set(lcFile, FileSystemRights.Modify)
         End If
 
         'Update the launcher ini file
@@ -163,7 +168,7 @@ Public Class frmMain
 
         'Build command line string
         lcParm = ""
-        lcParm = lcParm & "-u=" & txtUserID.Text & " -p=" & txtPassword.Text
+        lcParm = lcParm & "-u=" & QuoteArgument(txtUserID.Text) & " -p=" & QuoteArgument(txtPassword.Text)
 
         Dim oProcessInfo As New ProcessStartInfo With {
              .FileName = lcCommand,
@@ -292,6 +297,7 @@ Public Class frmMain
                 Else
                     lcConnectionString = ""
                 End If
+                loResponse.Close()
             End If
         End If
 
@@ -466,7 +472,11 @@ Public Class frmMain
 
     End Function
 
-    Private Sub Security_Set(pObject As String)
+    ''' <summary>
+    ''' Every user may read and run what is installed; what every user's sign-in and navigator write
+    ''' (the Bin folders and the INI) is given Modify. No one else gets full control.
+    ''' </summary>
+    Private Sub Security_Set(pObject As String, Optional pRights As FileSystemRights = FileSystemRights.ReadAndExecute)
 
         Dim oDirInfo As New DirectoryInfo(pObject)
         Dim oAcl As DirectorySecurity
@@ -477,7 +487,7 @@ Public Class frmMain
         Catch ex As PlatformNotSupportedException
             Exit Sub
         End Try
-        oAcl.AddAccessRule(New FileSystemAccessRule(oSID, FileSystemRights.FullControl, InheritanceFlags.ContainerInherit Or InheritanceFlags.ObjectInherit, PropagationFlags.NoPropagateInherit, AccessControlType.Allow))
+        oAcl.AddAccessRule(New FileSystemAccessRule(oSID, pRights, InheritanceFlags.ContainerInherit Or InheritanceFlags.ObjectInherit, PropagationFlags.NoPropagateInherit, AccessControlType.Allow))
 
         oDirInfo.SetAccessControl(oAcl)
 

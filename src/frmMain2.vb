@@ -109,13 +109,13 @@ Public Class frmMain2
         tPath = gFolder & "\Bin"
         If Not System.IO.Directory.Exists(tPath) Then
             System.IO.Directory.CreateDirectory(tPath)
-            Security_Set(tPath)
+            Security_Set(tPath, FileSystemRights.Modify)
         End If
 
         tPath = gFolder & "\Bin\CACHE"
         If Not System.IO.Directory.Exists(tPath) Then
             System.IO.Directory.CreateDirectory(tPath)
-            Security_Set(tPath)
+            Security_Set(tPath, FileSystemRights.Modify)
         End If
 
         tPathShortcut = Environment.GetFolderPath(Environment.SpecialFolder.CommonStartMenu) & "\Programs\MELLAFEN\"
@@ -167,7 +167,6 @@ Try1:
             tDateTime = CDate("03/09/2022 09:44:55 AM")
             System.IO.File.SetLastWriteTime(tPath, tDateTime)
 
-            MsgBox("tmpStartDir=" & tPathShortcut)
             CreateShortCut(tPath, tPathShortcut, "LORLEVOConn")
         End If
 
@@ -180,6 +179,7 @@ Try1:
             objWriter.WriteLine("[MELLAFEN]")
             objWriter.Flush()
             objWriter.Close()
+            Security_Set(tPath, FileSystemRights.Modify)
         End If
 
         cINI.LoadFile(tPath, False)
@@ -207,7 +207,7 @@ Try1:
 
         Dim pStartInfo As New ProcessStartInfo
         pStartInfo.FileName = tPath
-        pStartInfo.Arguments = "-u=" & ChrW(34) & txtUserID.Text & ChrW(34) & " -p=" & txtPassword.Text
+        pStartInfo.Arguments = "-u=" & QuoteArgument(txtUserID.Text) & " -p=" & QuoteArgument(txtPassword.Text)
 
         Process.Start(pStartInfo)
         Me.Close()
@@ -342,6 +342,7 @@ Err_Exit:
                     tConnString = ""
 
                 End If
+                tWebResponse.Close()
             End If
         End If
 
@@ -538,7 +539,11 @@ Err_Exit:
     End Function
 
 
-    Private Sub Security_Set(ByVal pObject As String)
+    ''' <summary>
+    ''' Every user may read and run what is installed; what every user's sign-in and navigator write
+    ''' (the Bin folders and the INI) is given Modify. No one else gets full control.
+    ''' </summary>
+    Private Sub Security_Set(ByVal pObject As String, Optional ByVal pRights As FileSystemRights = FileSystemRights.ReadAndExecute)
 
         Dim tInfo As DirectorySecurity
         Dim tDinfo As DirectoryInfo
@@ -550,7 +555,7 @@ Err_Exit:
         Catch ex As PlatformNotSupportedException
             Exit Sub
         End Try
-        tInfo.AddAccessRule(New FileSystemAccessRule(New SecurityIdentifier(WellKnownSidType.WorldSid, Nothing), FileSystemRights.FullControl, InheritanceFlags.ContainerInherit Or InheritanceFlags.ObjectInherit, PropagationFlags.NoPropagateInherit, AccessControlType.Allow))
+        tInfo.AddAccessRule(New FileSystemAccessRule(New SecurityIdentifier(WellKnownSidType.WorldSid, Nothing), pRights, InheritanceFlags.ContainerInherit Or InheritanceFlags.ObjectInherit, PropagationFlags.NoPropagateInherit, AccessControlType.Allow))
 
         'COMMENT OUT FOLLOWING LINE TO DISABLE SETTING
         tDinfo.SetAccessControl(tInfo)

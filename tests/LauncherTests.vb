@@ -19,7 +19,7 @@ Public Class LauncherTests
         gFolder = Folder
         PressEnter(tForm.txtPassword)
 
-        Assert.Equal("-u=ann -p=ann-pw", NavigatorCommandLine())
+        Assert.Equal({"-u=ann", "-p=ann-pw"}, NavigatorArguments())
         Assert.True(tForm.IsDisposed)
         Dim tCNN As String = "^CNN=server=localhost," & Port & ";database=NAVCLASSIC;User ID=ann;Password=\$\$[^;]+$"
         AssertIni(tCNN)
@@ -36,9 +36,22 @@ Public Class LauncherTests
 
         Assert.Equal(gFolder, tConfig.txtFolder.Text)
         tConfig.txtFolder.Text = Folder
+        ' The typed folder does not exist yet; the folder dialog is cancelled.
+        DialogButton = "Cancel"
+        tConfig.cmdDir.PerformClick()
+        Assert.Equal(Folder, tConfig.txtFolder.Text)
         tForm.cmdLaunch.PerformClick()
 
-        Assert.Equal("-u=ann -p=ann-pw", NavigatorCommandLine())
+        Assert.Equal({"-u=ann", "-p=ann-pw"}, NavigatorArguments())
+    End Sub
+
+    <Fact>
+    Public Sub APasswordWithASpaceReachesTheNavigatorAsOneArgument()
+        Dim tForm = NewLauncher("dee", "dee pw")
+        gFolder = Folder
+        tForm.cmdLaunch.PerformClick()
+
+        Assert.Equal({"-u=dee", "-p=dee pw"}, NavigatorArguments())
     End Sub
 
     <Theory>

@@ -15,7 +15,7 @@ Public Class SignInTests
     Public Sub SignsInInstallsTheNavigatorWritesTheIniAndStartsIt()
         Dim tForm = SignIn("ann", "ann-pw")
 
-        Assert.Equal("-u=ann -p=ann-pw", NavigatorCommandLine())
+        Assert.Equal({"-u=ann", "-p=ann-pw"}, NavigatorArguments())
         Assert.True(tForm.IsDisposed)
         Assert.True(File.Exists(Path.Combine(Folder, "Navigator", "LORLEVOConnection3.exe")))
         Assert.True(Directory.Exists(Path.Combine(Folder, "Bin", "CACHE")))
@@ -25,7 +25,7 @@ Public Class SignInTests
 
         File.Delete(Path.Combine(Folder, "Navigator", "LORLEVONavLoader3.exe.log"))
         SignIn("ann", "ann-pw")
-        Assert.Equal("-u=ann -p=ann-pw", NavigatorCommandLine())
+        Assert.Equal({"-u=ann", "-p=ann-pw"}, NavigatorArguments())
         Assert.Equal(1, IniLines().Count(Function(l) l = "SERVER=LAUNCHER"))
     End Sub
 
@@ -39,8 +39,15 @@ Public Class SignInTests
         tForm.txtPassword.Text = "bob-pw"
         PressEnter(tForm.txtPassword.TextBox1)
 
-        Assert.Equal("-u=bob -p=bob-pw", NavigatorCommandLine())
+        Assert.Equal({"-u=bob", "-p=bob-pw"}, NavigatorArguments())
         Assert.StartsWith("CNN=server=localhost," & Port & ";database=NAV20;", IniLines()(1))
+    End Sub
+
+    <Fact>
+    Public Sub APasswordWithASpaceReachesTheNavigatorAsOneArgument()
+        SignIn("dee", "dee pw")
+
+        Assert.Equal({"-u=dee", "-p=dee pw"}, NavigatorArguments())
     End Sub
 
     <Theory>

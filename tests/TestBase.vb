@@ -8,8 +8,8 @@ Imports System.Reflection
 ''' <summary>
 ''' Points the forms at the web services stand-in, started once in this process, and gives each
 ''' test a new folder. While a test runs, it answers the modal windows that the program opens:
-''' a message box with the button DialogButton, the location list with the entry Location, or
-''' closes that list when Location is -1.
+''' a message box or the folder dialog with the button DialogButton, the location list with the
+''' entry Location, or closes that list when Location is -1.
 ''' </summary>
 Public MustInherit Class TestBase
     Implements IDisposable
@@ -43,7 +43,7 @@ Public MustInherit Class TestBase
                 tList.cmdOK.PerformClick()
             ElseIf tList IsNot Nothing Then
                 tList.Close()
-            ElseIf tForm.GetType().Name = "MessageBoxForm" Then
+            ElseIf tForm.GetType().Name = "MessageBoxForm" OrElse tForm.GetType().Name = "DialogForm" Then
                 tForm.Controls.OfType(Of Button)().Single(Function(b) b.Text.Replace("&", "") = DialogButton).PerformClick()
             End If
         Next
@@ -53,11 +53,11 @@ Public MustInherit Class TestBase
         GetType(Control).GetMethod("OnKeyUp", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(pBox, {New KeyEventArgs(Keys.Enter)})
     End Sub
 
-    ''' <summary>The command line that the navigator stand-in records once it has been started.</summary>
-    Protected Function NavigatorCommandLine() As String
+    ''' <summary>The arguments that the navigator stand-in records once it has been started.</summary>
+    Protected Function NavigatorArguments() As String()
         Dim tLog As String = Path.Combine(Folder, "Navigator", "LORLEVONavLoader3.exe.log")
         For tTry As Integer = 1 To 150
-            If File.Exists(tLog) AndAlso New FileInfo(tLog).Length > 0 Then Return File.ReadAllText(tLog)
+            If File.Exists(tLog) AndAlso New FileInfo(tLog).Length > 0 Then Return File.ReadAllLines(tLog)
             Threading.Thread.Sleep(100)
         Next
         Return Nothing
