@@ -473,8 +473,8 @@ Public Class frmMain
     End Function
 
     ''' <summary>
-    ''' Every user may read and run what is installed; what every user's sign-in and navigator write
-    ''' (the Bin folders and the INI) is given Modify. No one else gets full control.
+    ''' Every user may read and run what is installed; only what every user's sign-in and navigator
+    ''' write (the Bin folders and the INI) is given Modify, and nothing is given full control.
     ''' </summary>
     Private Sub Security_Set(pObject As String, Optional pRights As FileSystemRights = FileSystemRights.ReadAndExecute)
 
