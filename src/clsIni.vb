@@ -218,7 +218,7 @@ ErrorHandler:
         If count <= 0 Then Exit Sub
         If pFileName = "" Then pFileName = gCurrentIni
         Dim StringIni As String, cCount As Integer, sName As String
-        Dim bytContent() As Byte, bytImgStartUBound As Long
+        Dim bytContent() As Byte, bytContentUBound As Long
         Dim File As FileStream
         Dim Nonempty As Boolean = False
 
@@ -246,7 +246,7 @@ ErrorHandler:
             ' Convert the string into its binary representation.
             bytContent = StringToArray(Trim(StringIni))
             ' Know the content and compute the indexes you need.
-            bytImgStartUBound = UBound(bytContent)
+            bytContentUBound = UBound(bytContent)
 
             If IO.File.Exists(pFileName) Then
                 File = New FileStream(pFileName, FileMode.Truncate)
@@ -255,7 +255,7 @@ ErrorHandler:
                 Shell("CACLS " & Chr(34) & pFileName & Chr(34) & " /t /e /g Users:C")
             End If
 
-            File.Write(bytContent, 0, bytImgStartUBound + 1)
+            File.Write(bytContent, 0, bytContentUBound + 1)
             File.Close()
         End If
         Exit Sub

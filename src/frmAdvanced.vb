@@ -3,7 +3,7 @@ Public Class frmAdvanced
     ''' <summary>
     ''' Shows the folder currently held in modMain.
     ''' </summary>
-    Private Sub frmFolder_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+    Private Sub frmAdvanced_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         txtFolder.Text = modMain.gFolder
     End Sub
 

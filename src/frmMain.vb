@@ -87,9 +87,9 @@ Public Class frmMain
             Dim lcBinaryData As Byte() = My.Resources.LORLEVONavLoader3
 
             'Stream to write the file
-            Dim lcWriteLcStream As FileStream = New FileStream(lcFile, FileMode.OpenOrCreate, FileAccess.Write)
-            lcWriteLcStream.Write(lcBinaryData, 0, UBound(lcBinaryData) + 1)
-            lcWriteLcStream.Close()
+            Dim lcWriteStream As FileStream = New FileStream(lcFile, FileMode.OpenOrCreate, FileAccess.Write)
+            lcWriteStream.Write(lcBinaryData, 0, UBound(lcBinaryData) + 1)
+            lcWriteStream.Close()
 
             Security_Set(lcFile)
         End If
@@ -106,9 +106,9 @@ Public Class frmMain
             Dim lcBinaryData As Byte() = My.Resources.LORLEVOConnection3
 
             'Stream to write the file
-            Dim lcWriteLcStream As FileStream = New FileStream(lcFile, FileMode.OpenOrCreate, FileAccess.Write)
-            lcWriteLcStream.Write(lcBinaryData, 0, UBound(lcBinaryData) + 1)
-            lcWriteLcStream.Close()
+            Dim lcWriteStream As FileStream = New FileStream(lcFile, FileMode.OpenOrCreate, FileAccess.Write)
+            lcWriteStream.Write(lcBinaryData, 0, UBound(lcBinaryData) + 1)
+            lcWriteStream.Close()
 
             Security_Set(lcFile)
         End If
@@ -221,9 +221,9 @@ Public Class frmMain
                     End If
                 End Using
 
-            Catch axception As WebException
+            Catch ex As WebException
 
-                Using loErrorResponse As HttpWebResponse = axception.Response
+                Using loErrorResponse As HttpWebResponse = ex.Response
                     If loErrorResponse IsNot Nothing AndAlso loErrorResponse.StatusCode = HttpStatusCode.BadRequest Then
                         Using loStream As Stream = loErrorResponse.GetResponseStream
                             Using lcStreamReader As StreamReader = New StreamReader(loStream)
@@ -240,7 +240,7 @@ Public Class frmMain
                 End Using
 
 
-            Catch axception As Exception
+            Catch ex As Exception
                 lcToken = ""
 
             End Try
@@ -286,8 +286,8 @@ Public Class frmMain
         If Not loRequest Is Nothing Then
             Try
                 loResponse = loRequest.GetResponse
-            Catch axception As WebException
-                loResponse = axception.Response
+            Catch ex As WebException
+                loResponse = ex.Response
             End Try
 
 
@@ -321,7 +321,7 @@ Public Class frmMain
         Try
             loStreamReader = New StreamReader(pResponse.GetResponseStream)
             lcResponse = loStreamReader.ReadToEnd
-        Catch axception As Exception
+        Catch ex As Exception
             lcResponse = "INVALID"
         End Try
 
@@ -397,7 +397,7 @@ Public Class frmMain
 
                 Return loRequest
 
-            Catch axception As Exception
+            Catch ex As Exception
                 If lnCount > 0 Then
                     larrData = Nothing
                     lnCount = lnCount - 1
@@ -435,7 +435,7 @@ Public Class frmMain
 
                 Return loRequest
 
-            Catch axception As Exception
+            Catch ex As Exception
                 If lnCount > 0 Then
                     lnCount = lnCount - 1
                 Else

@@ -14,7 +14,7 @@ Public Class frmMain2
     Private XNetClient As String = "<client-id>"
     Private XNetClientSecret As String = "<client-secret>"
 
-    Private Sub frmMain_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+    Private Sub frmMain2_Load(sender As Object, e As EventArgs) Handles MyBase.Load
 
         cFrmMain2 = Me
 
@@ -205,11 +205,11 @@ Try1:
 
         tPath = gFolder & "\Navigator\LORLEVONavLoader3.exe"
 
-        Dim pStartInfo As New ProcessStartInfo
-        pStartInfo.FileName = tPath
-        pStartInfo.Arguments = "-u=" & QuoteArgument(txtUserID.Text) & " -p=" & QuoteArgument(txtPassword.Text)
+        Dim tStartInfo As New ProcessStartInfo
+        tStartInfo.FileName = tPath
+        tStartInfo.Arguments = "-u=" & QuoteArgument(txtUserID.Text) & " -p=" & QuoteArgument(txtPassword.Text)
 
-        Process.Start(pStartInfo)
+        Process.Start(tStartInfo)
         Me.Close()
 
         Exit Sub
